@@ -493,7 +493,7 @@ namespace TouchUpdater
         {
             List<Xml_Info> tempList = new List<Xml_Info>();
             tempList.Clear();
-            foreach (Xml_Info p in LoadList.OrderBy(p => p.Version))
+            foreach (Xml_Info p in LoadList.OrderBy(p => p.Version, Comparer<String>.Create(CompareVersion)))
             {
                 tempList.Add(p);
             }
@@ -527,16 +527,26 @@ namespace TouchUpdater
         private static Boolean CheckHasNew(Xml_Info info)
         {
             String CurrentVersion = GetCurrentVersion(info.GUID);
-            if (CurrentVersion == null)
+            if (String.IsNullOrEmpty(CurrentVersion))
             {
                 return false;
             }
-            if (info.Version.CompareTo(CurrentVersion) == 1)
+            if (CompareVersion(info.Version, CurrentVersion) == 1)
             {
                 return true;
             }
             return false;
 
+        }
+
+        private static int CompareVersion(String x, String y)
+        {
+            Version vx, vy;
+            if (Version.TryParse(x, out vx) && Version.TryParse(y, out vy))
+            {
+                return vx.CompareTo(vy);
+            }
+            return x.CompareTo(y);
         }
 
         public static String GetCurrentVersion(String guid)

@@ -725,22 +725,26 @@ namespace TouchUpdater
         private String DeCompressZip()
         {
             String extractPath = System.Environment.GetEnvironmentVariable("APPDATA") + "\\TouchGadget\\Updater\\MediaUnZip";
+            String ret = UpdaterMessage.UnZipSuccess;
             for (int i = 0; i < LoadList.Count; i++)
             {
-                ZipFile Zf = ZipFile.Read(LoadList[i].ZipPath);
-                foreach (ZipEntry e in Zf)
+                try
                 {
-                    try
+                    using (ZipFile Zf = ZipFile.Read(LoadList[i].ZipPath))
                     {
-                        e.Extract(extractPath, ExtractExistingFileAction.OverwriteSilently);
+                        foreach (ZipEntry e in Zf)
+                        {
+                            e.Extract(extractPath, ExtractExistingFileAction.OverwriteSilently);
+                            LoadList[i].InstallerPath = extractPath + @"\clearfiSetup.exe";
+                        }
                     }
-                    catch
-                    {
-                    }
-                    LoadList[i].InstallerPath = extractPath + @"\clearfiSetup.exe";
+                }
+                catch
+                {
+                    ret = UpdaterMessage.UnZipFail;
                 }
             }
-            return UpdaterMessage.UnZipSuccess;
+            return ret;
         }
         #endregion
 
@@ -815,6 +819,7 @@ namespace TouchUpdater
                 StartInstall();
                 return;
             }
+            InstallEvent(this, new InstallerEventArgs(true));
         }
 
         

@@ -571,6 +571,7 @@ namespace TouchUpdater
                 }
             }
             Object InstallVersion = SubKeyPath.GetValue("DisplayVersion");
+            SubKeyPath.Close();
             if (InstallVersion == null)
             {
                 return "";

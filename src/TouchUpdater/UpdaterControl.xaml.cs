@@ -587,13 +587,13 @@ namespace TouchUpdater
             String szBaseUrl = "http://download.example/GDFiles\\";
             String DownLoadPath = System.Environment.GetEnvironmentVariable("APPDATA") + "\\TouchGadget\\Updater";
 
+            int finishItem = 0;
+
             for (int i = 0; i < LoadList.Count; i++)
             {
                 int currentItem = 0;
                 ThreadStart Thread_beginInvoke = null;
                 ThreadStart Thread_beginInvoke1 = null;
-
-                int finishItem = 0;
 
                 if (System.IO.File.Exists(DownLoadPath + LoadList[i].InstallFile.Substring(LoadList[i].InstallFile.LastIndexOf("\\"))))
                 {

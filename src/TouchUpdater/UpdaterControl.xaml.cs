@@ -716,7 +716,10 @@ namespace TouchUpdater
             {
                 sc.Stop = true;
             }
-            beginInvokeThread.Abort();
+            if (beginInvokeThread != null)
+            {
+                beginInvokeThread.Abort();
+            }
             sc_ProgressEvent(null, new ProgressEventArgs((ulong)0, (ulong)0, UpdaterMessage.DownloadStop));
         }
 

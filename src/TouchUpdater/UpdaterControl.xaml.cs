@@ -757,6 +757,7 @@ namespace TouchUpdater
         private static void SaveUpgradeListFile()
         {
             String filePath = System.Environment.GetEnvironmentVariable("APPDATA") + "\\TouchGadget\\Updater" + "\\" + AP_GUID + "UpgradeList.txt";
+            System.IO.Directory.CreateDirectory(Path.GetDirectoryName(filePath));
             TextWriter tw = new StreamWriter(filePath);
             foreach (var info in LoadList)
             {

@@ -407,7 +407,7 @@ Public Class Update
             For Each elem In files
                 Dim cmd As FileList.ECommand
                 Dim sCmd As String
-                Dim lcl, rct, nfn As String
+                Dim localFile, remoteFile, newName As String
 
                 Try
                     sCmd = GetAttribute(elem, "cmd")
@@ -429,34 +429,34 @@ Public Class Update
 
                 If cmd <> FileList.ECommand.Invalid Then
                     If cmd <> FileList.ECommand.Execute Then
-                        lcl = GetAttribute(elem, "local")
+                        localFile = GetAttribute(elem, "local")
                     Else
-                        lcl = Nothing
+                        localFile = Nothing
                     End If
-                    rct = lcl
-                    nfn = Nothing
+                    remoteFile = localFile
+                    newName = Nothing
 
                     Select Case cmd
                         Case FileList.ECommand.Copy
-                            rct = GetAttribute(elem, "remote")
+                            remoteFile = GetAttribute(elem, "remote")
 
                         Case FileList.ECommand.Rename
-                            nfn = GetAttribute(elem, "newname")
+                            newName = GetAttribute(elem, "newname")
 
                         Case FileList.ECommand.Execute
                             '* Either local or remote to be accepted.
                             Try
-                                rct = GetAttribute(elem, "remote")
+                                remoteFile = GetAttribute(elem, "remote")
                             Catch ex As Exception
                                 Try
-                                    lcl = GetAttribute(elem, "local")
+                                    localFile = GetAttribute(elem, "local")
                                 Catch exx As Exception
                                     Throw New XmlException("The Execute command is missing a parameter")
                                 End Try
                             End Try
                     End Select
 
-                    mUpdateInfo.Files.Add(cmd, rct, lcl, nfn)
+                    mUpdateInfo.Files.Add(cmd, remoteFile, localFile, newName)
                 End If
             Next
         End If
@@ -475,7 +475,6 @@ Public Class Update
         Dim file As FileList.FilePair
 
         Try
-            indent = 0
             SW = New StreamWriter(mUpdateDir & UPDATE_VBS_FILE, False)
             SW.WriteLine(Space(indent) & "Option Explicit")
             SW.WriteLine(Space(indent) & "On Error Resume Next")
@@ -638,7 +637,7 @@ Public Class Update
 
         args = """" & Process.GetCurrentProcess.Id.ToString & """ "
         args &= """Updating " & My.Application.Info.ProductName & " files..."" "
-        args &= """" & mUpdateDir & "Update.vbs"""
+        args &= """" & mUpdateDir & UPDATE_VBS_FILE & """"
         Process.Start(exeFile, args)
 
         '* This will terminate the OS process and close the handle to the

@@ -84,7 +84,7 @@ namespace TouchUpdater
             {
                 _totalByte = totalByte;
                 _transferredByte = transferredByte;
-                _transferredPercent = ((double)_transferredByte / (double)_totalByte);
+                _transferredPercent = (double)_transferredByte / _totalByte;
                 if (!(_transferredPercent >= 0))
                 {
                     _transferredPercent = 0;
@@ -217,7 +217,7 @@ namespace TouchUpdater
                             {
                                 try
                                 {
-                                    ProgressEvent(this, new ProgressEventArgs((ulong)0, (ulong)0, UpdaterMessage.DownloadStop));
+                                    ProgressEvent(this, new ProgressEventArgs(0, 0, UpdaterMessage.DownloadStop));
                                 }
                                 catch
                                 {
@@ -244,7 +244,7 @@ namespace TouchUpdater
                                 {
                                     try
                                     {
-                                        ProgressEvent(this, new ProgressEventArgs((ulong)0, (ulong)0, UpdaterMessage.DownloadFail));
+                                        ProgressEvent(this, new ProgressEventArgs(0, 0, UpdaterMessage.DownloadFail));
                                     }
                                     catch
                                     {
@@ -283,7 +283,7 @@ namespace TouchUpdater
                     {
                         try
                         {
-                            ProgressEvent(this, new ProgressEventArgs((ulong)0, (ulong)0, UpdaterMessage.DownloadFail));
+                            ProgressEvent(this, new ProgressEventArgs(0, 0, UpdaterMessage.DownloadFail));
                         }
                         catch
                         {
@@ -456,19 +456,19 @@ namespace TouchUpdater
                             {
                                 if (att.Name.Equals("InstallType"))
                                 {
-                                    xinfo.Type = att.Value.ToString();
+                                    xinfo.Type = att.Value;
                                 }
                                 if (att.Name.Equals("InstallFile"))
                                 {
-                                    xinfo.InstallFile = att.Value.ToString();
+                                    xinfo.InstallFile = att.Value;
                                 }
                                 if (att.Name.Equals("Version"))
                                 {
-                                    xinfo.Version = att.Value.ToString();
+                                    xinfo.Version = att.Value;
                                 }
                                 if (att.Name.Equals("GUID"))
                                 {
-                                    xinfo.GUID = att.Value.ToString();
+                                    xinfo.GUID = att.Value;
                                 }
                             }       
                             if (xinfo.Type.Equals("U"))
@@ -720,7 +720,7 @@ namespace TouchUpdater
             {
                 beginInvokeThread.Abort();
             }
-            sc_ProgressEvent(null, new ProgressEventArgs((ulong)0, (ulong)0, UpdaterMessage.DownloadStop));
+            sc_ProgressEvent(null, new ProgressEventArgs(0, 0, UpdaterMessage.DownloadStop));
         }
 
         #endregion

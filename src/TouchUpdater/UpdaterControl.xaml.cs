@@ -258,19 +258,13 @@ namespace TouchUpdater
                             }
                             else if (_bitsJob.State == JobState.Acknowledged)
                             {
-                                if (_bitsJob != null)
-                                {
-                                    _bitsJob = null;
-                                }
+                                _bitsJob = null;
                                 _downloadState = 0;
                                 autoEvent.Set();
                             }
                             else if (_bitsJob.State == JobState.Cancelled)
                             {
-                                if (_bitsJob != null)
-                                {
-                                    _bitsJob = null;
-                                }
+                                _bitsJob = null;
                                 _downloadState = 2;
                                 autoEvent.Set();
                             }
@@ -323,7 +317,6 @@ namespace TouchUpdater
             }
 
             newJob = null;
-            fi = null;
 
             String str = null;
             ReadDownloadJobName(ref str);
@@ -492,7 +485,6 @@ namespace TouchUpdater
         private String SortList()
         {
             List<Xml_Info> tempList = new List<Xml_Info>();
-            tempList.Clear();
             foreach (Xml_Info p in LoadList.OrderBy(p => p.Version, Comparer<String>.Create(CompareVersion)))
             {
                 tempList.Add(p);
@@ -556,18 +548,13 @@ namespace TouchUpdater
             {
                 return "";
             }
-            RegistryKey SubKeyPath;
-            SubKeyPath = UninstallRootKey.OpenSubKey(Uninstall_Path + guid);
+            RegistryKey SubKeyPath = UninstallRootKey.OpenSubKey(Uninstall_Path + guid);
             if (SubKeyPath == null)
             {
+                SubKeyPath = UninstallRootKey.OpenSubKey(Uninstall_PathX86 + guid);
                 if (SubKeyPath == null)
                 {
-                    UninstallRootKey = Registry.LocalMachine;
-                    SubKeyPath = UninstallRootKey.OpenSubKey(Uninstall_PathX86 + guid);
-                    if (SubKeyPath == null)
-                    {
-                        return "";
-                    }
+                    return "";
                 }
             }
             Object InstallVersion = SubKeyPath.GetValue("DisplayVersion");
@@ -616,8 +603,7 @@ namespace TouchUpdater
                     continue;
                 }
 
-                int state = 0;
-                state = DownloadItem(szBaseUrl + LoadList[i].InstallFile, DownLoadPath + LoadList[i].InstallFile.Substring(LoadList[i].InstallFile.LastIndexOf("\\")), "");//status : 0 success; 1 download; 2 fail;
+                int state = DownloadItem(szBaseUrl + LoadList[i].InstallFile, DownLoadPath + LoadList[i].InstallFile.Substring(LoadList[i].InstallFile.LastIndexOf("\\")), "");//status : 0 success; 1 download; 2 fail;
                 if (state == 0)
                 {
                     Thread_beginInvoke = () =>
@@ -686,9 +672,7 @@ namespace TouchUpdater
         
         public String GetXMLAndParser()
         {            
-            String ret = null;
-
-            ret = downloadXmlDoc();
+            String ret = downloadXmlDoc();
             
             if (ret != UpdaterMessage.GetUpdateSuccess) 
                 return ret;
@@ -815,9 +799,7 @@ namespace TouchUpdater
 
         private void InstallProcess()
         {
-            String ret = null;
-
-            ret = DeCompressZip();
+            String ret = DeCompressZip();
             SaveUpgradeListFile();
             if (ret == UpdaterMessage.UnZipSuccess)
             {
@@ -862,8 +844,7 @@ namespace TouchUpdater
         #region Method_5(IsNeewInstall?)
         public static string isNeedInstall()
         {
-            string szRet = UpdateLoadList();
-            return szRet;
+            return UpdateLoadList();
         }
 
         private static string UpdateLoadList()
@@ -874,8 +855,7 @@ namespace TouchUpdater
             }
             String szRet = UpdaterMessage.InstallFinish;
             bool removeItem = false;
-            int i = 0;
-            for (i = 0; i < LoadList.Count; i++)
+            for (int i = 0; i < LoadList.Count; i++)
             {
                 if (!CheckHasNew(LoadList[i]))
                 {

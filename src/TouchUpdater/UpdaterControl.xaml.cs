@@ -851,7 +851,7 @@ namespace TouchUpdater
         {
             if (!ReadUpgradeListFile())
             {
-                return "No Update";
+                return UpdaterMessage.NoUpdate;
             }
             String szRet = UpdaterMessage.InstallFinish;
             bool removeItem = false;
@@ -878,15 +878,15 @@ namespace TouchUpdater
                 }
                 if (needDownload)
                 {
-                    szRet = "Need Download";
+                    szRet = UpdaterMessage.NeedDownload;
                 }
                 else if (removeItem)
                 {
-                    szRet = "Launch Install";
+                    szRet = UpdaterMessage.LaunchInstall;
                 }
                 else
                 {
-                    szRet = "Need Install";
+                    szRet = UpdaterMessage.NeedInstall;
                 }
             }
 

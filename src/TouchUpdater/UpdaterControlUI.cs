@@ -33,7 +33,7 @@ namespace TouchUpdater
             updaterControl.ProgressEvent += new UpdaterControl.ProgressEventHandler(updaterControl_ProgressEvent);
             updaterControl.DownloadItemEvent += new UpdaterControl.ProgressEventHandler(updaterControl_DownloadItemEvent);
             updaterControl.InstallEvent += new UpdaterControl.InstallerEventHandler(updaterControl_InstallEvent);
-            if (UpdaterControl.isNeedInstall() == "Need Install")
+            if (UpdaterControl.isNeedInstall() == UpdaterControl.UpdaterMessage.NeedInstall)
             {
                 this.button1.Content = "Install";
             }
@@ -51,7 +51,7 @@ namespace TouchUpdater
             {
                 this.button1.IsEnabled = true;
 
-                if (UpdaterControl.isNeedInstall() == "Need Install")
+                if (UpdaterControl.isNeedInstall() == UpdaterControl.UpdaterMessage.NeedInstall)
                 {
                     this.button1.Content = "Install";
                 }
@@ -107,7 +107,7 @@ namespace TouchUpdater
         private State CheckUpdate()
         {
             debugTextBlock.Text += "Start Check Update-------\n";
-            if (updaterControl.GetXMLAndParser() == "Need Update")
+            if (updaterControl.GetXMLAndParser() == UpdaterControl.UpdaterMessage.NeedUpdate)
             {
                 debugTextBlock.Text += "Need Update\n";
                 return State.NEED_UPDATE;
@@ -124,7 +124,7 @@ namespace TouchUpdater
             debugTextBlock.Text += "Start Download-------\n";
             // Only the exact "Downloading" reply counts as started. Any other reply is logged as a
             // failure.
-            if (updaterControl.DownloadItem() == "Downloading")
+            if (updaterControl.DownloadItem() == UpdaterControl.UpdaterMessage.Downloading)
             {
                 debugTextBlock.Text += "Downloading\n";
                 return State.DOWNLOADING;

@@ -6,7 +6,7 @@ using System.Windows;
 namespace TouchUpdater
 {
     /// <summary>
-    /// UpdaterControlUI.xaml 的交互逻辑
+    /// Interaction logic for UpdaterControlUI.xaml
     /// </summary>
     public partial class UpdaterControlUI : UserControl
     {
@@ -79,20 +79,16 @@ namespace TouchUpdater
 
         private void button1_Click(object sender, RoutedEventArgs e)
         {
-            State tmpState;
-
             // The button label is the only state kept between clicks, so each branch matches its
             // exact text and any change to a label string must be made everywhere it is compared.
             if (button1.Content.Equals("Check update"))
             {
-                tmpState = CheckUpdate();
-                if (tmpState == State.NEED_UPDATE)
+                if (CheckUpdate() == State.NEED_UPDATE)
                     button1.Content = "Download";
             }
             else if (button1.Content.Equals("Download"))
             {
-                tmpState = Download();
-                if (tmpState == State.DOWNLOAD_SUCESS)
+                if (Download() == State.DOWNLOAD_SUCESS)
                     button1.Content = "Install";
             }
             else if (button1.Content.Equals("Install") && button1.IsEnabled)
@@ -100,7 +96,7 @@ namespace TouchUpdater
                 // Disabled before installing so further clicks are ignored. Only the InstallEvent
                 // handler enables it again.
                 button1.IsEnabled = false;
-                tmpState = Install();
+                Install();
             }
         }
 

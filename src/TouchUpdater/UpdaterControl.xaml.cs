@@ -567,7 +567,7 @@ namespace TouchUpdater
         }
         #endregion
 
-        #region Method_1(Download File)
+        #region Download File
 
         private void DownloadProcess()
         {
@@ -709,7 +709,7 @@ namespace TouchUpdater
 
         #endregion
 
-        #region Method_2(DeCompress Zip)
+        #region DeCompress Zip
         private String DeCompressZip()
         {
             String extractPath = System.Environment.GetEnvironmentVariable("APPDATA") + "\\TouchGadget\\Updater\\MediaUnZip";
@@ -736,7 +736,7 @@ namespace TouchUpdater
         }
         #endregion
 
-        #region Method_3(Save and Read UpgradeList File)
+        #region Save and Read UpgradeList File
 
         private static void SaveUpgradeListFile()
         {
@@ -790,7 +790,7 @@ namespace TouchUpdater
         }
         #endregion
 
-        #region Method_4(Install Program)
+        #region Install Program
         public void Install()
         {
             beginInvokeThread = new System.Threading.Thread(InstallProcess);
@@ -841,7 +841,7 @@ namespace TouchUpdater
 
         #endregion
 
-        #region Method_5(IsNeewInstall?)
+        #region Is Need Install
         public static string isNeedInstall()
         {
             return UpdateLoadList();

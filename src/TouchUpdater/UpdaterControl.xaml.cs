@@ -740,7 +740,7 @@ namespace TouchUpdater
 
         private static void SaveUpgradeListFile()
         {
-            String filePath = System.Environment.GetEnvironmentVariable("APPDATA") + "\\TouchGadget\\Updater" + "\\" + AP_GUID + "UpgradeList.txt";
+            String filePath = System.Environment.GetEnvironmentVariable("APPDATA") + "\\TouchGadget\\Updater\\" + AP_GUID + "UpgradeList.txt";
             System.IO.Directory.CreateDirectory(Path.GetDirectoryName(filePath));
             TextWriter tw = new StreamWriter(filePath);
             foreach (var info in LoadList)
@@ -752,7 +752,7 @@ namespace TouchUpdater
 
         private static Boolean ReadUpgradeListFile()
         {
-            String filePath = System.Environment.GetEnvironmentVariable("APPDATA") + "\\TouchGadget\\Updater" + "\\" + AP_GUID + "UpgradeList.txt";
+            String filePath = System.Environment.GetEnvironmentVariable("APPDATA") + "\\TouchGadget\\Updater\\" + AP_GUID + "UpgradeList.txt";
             if (!System.IO.File.Exists(filePath))
             {
                 return false;
